@@ -19,8 +19,7 @@ Public Class MimeDecode
     '===
     Public Shared Function QueueDecode(ByVal src As String) As Byte()
         ' Each character or "=XX" triplet yields one byte, so the output never exceeds the input
-        ' length. Surplus slots stay zero and are returned too, e.g. "=41=42" (6 chars) gives 41
-        ' 42 00 00 00 00.
+        ' length. Surplus slots are cut off before the return, e.g. "=41=42" (6 chars) gives 41 42.
         Dim dst As Byte() = New Byte(src.Length - 1) {}
         Dim pos As Integer = 0
         Dim chr As String
@@ -44,6 +43,7 @@ Public Class MimeDecode
 
             pos += 1
         Next
+        ReDim Preserve dst(pos - 1)
         Return dst
     End Function
 

@@ -240,5 +240,128 @@ Namespace rentanor
 
     End Class
 
+    ''' <summary>
+    ''' Relays one mail client at a time on a local port to the SMTP server, and sends the archive
+    ''' copy on the same connection once the server accepts a message.
+    ''' </summary>
+    Public Class BccSendJob
+        Private myBccConnectInfo As BccConnectInfo
+        Private myErrorMsg As ErrorMsg
+        Private myListener As System.Net.Sockets.TcpListener
+
+        Public Sub New(ByVal bccConnectInfo As BccConnectInfo, ByVal localPort As Integer, ByVal errorMsg As ErrorMsg)
+            myBccConnectInfo = bccConnectInfo
+            myErrorMsg = errorMsg
+            myListener = New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, localPort)
+        End Sub
+
+        Public Sub Start()
+            myListener.Start()
+            Dim th As New System.Threading.Thread(AddressOf acceptLoop)
+            th.IsBackground = True
+            th.Start()
+        End Sub
+
+        Public Sub [Stop]()
+            myListener.Stop()
+        End Sub
+
+        Private Sub acceptLoop()
+            Do
+                Dim client As System.Net.Sockets.TcpClient
+                Try
+                    client = myListener.AcceptTcpClient()
+                Catch ex As Exception
+                    ' The listener was stopped.
+                    Exit Sub
+                End Try
+                runSession(client)
+            Loop
+        End Sub
+
+        Private Sub runSession(ByVal client As System.Net.Sockets.TcpClient)
+            Dim server As System.Net.Sockets.TcpClient = Nothing
+            Try
+                myErrorMsg.errLog("BccSendJob:session from " & client.Client.RemoteEndPoint.ToString() & vbCrLf, ErrorMsg.er_INFO)
+                server = New System.Net.Sockets.TcpClient(myBccConnectInfo.BccSMTPIp, CInt(myBccConnectInfo.BccSMTPPort))
+                relay(New SocketSR(client.Client), New SocketSR(server.Client))
+                myErrorMsg.errLog("BccSendJob:session ended" & vbCrLf, ErrorMsg.er_INFO)
+            Catch ex As Exception
+                myErrorMsg.errLog("BccSendJob:session failed: " & ex.Message & vbCrLf, ErrorMsg.er_INFO)
+            End Try
+            myErrorMsg.writeLog("BCCsender.log")
+            client.Close()
+            If server IsNot Nothing Then
+                server.Close()
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Passes every client line to the server and every reply back, keeps each mail in an
+        ''' Envelope, and sends its copy before the server's 250 for the message reaches the client.
+        ''' </summary>
+        Private Sub relay(ByVal socket4MUA As SocketSR, ByVal socket4MTA As SocketSR)
+            Dim dataComm As New DataComm4BCC(socket4MUA, socket4MTA, myBccConnectInfo)
+            dataComm.setErrorMsgIns(myErrorMsg)
+            Dim env As New Envelope
+
+            socket4MUA.SendData(receiveReply(socket4MTA))
+            Do
+                Dim cmd As String = socket4MUA.ReceiveDATA()
+                If cmd Is Nothing Then
+                    Exit Sub
+                End If
+                socket4MTA.SendData(cmd)
+                Dim reply As String = receiveReply(socket4MTA)
+                Dim verb As String = cmd.ToUpper()
+                If verb.StartsWith("MAIL FROM:") Then
+                    env = New Envelope
+                    env.Sender = System.Text.RegularExpressions.Regex.Match(cmd, "<([^>]*)>").Groups(1).Value
+                ElseIf verb.StartsWith("DATA") AndAlso reply.StartsWith("354") Then
+                    socket4MUA.SendData(reply)
+                    Dim line As String
+                    Do
+                        line = socket4MUA.ReceiveDATA()
+                        If line Is Nothing Then
+                            Exit Sub
+                        End If
+                        env.Message.AddLine(line)
+                        socket4MTA.SendData(line)
+                    Loop Until line = "." & vbCrLf
+                    reply = receiveReply(socket4MTA)
+                    myErrorMsg.errLog("BccSendJob:mail from " & env.Sender & ": " & reply, ErrorMsg.er_INFO)
+                    If reply.StartsWith("250") Then
+                        If dataComm.bccSend(env) < 0 Then
+                            myErrorMsg.errLog("BccSendJob:archive copy failed" & vbCrLf, ErrorMsg.er_INFO)
+                        Else
+                            myErrorMsg.errLog("BccSendJob:archive copy sent to " & myBccConnectInfo.BccMail & vbCrLf, ErrorMsg.er_INFO)
+                        End If
+                    End If
+                End If
+                socket4MUA.SendData(reply)
+                If verb.StartsWith("QUIT") Then
+                    Exit Sub
+                End If
+            Loop
+        End Sub
+
+        ''' <summary>
+        ''' All lines of the server's next reply, up to the line without "-" after its code.
+        ''' </summary>
+        Private Function receiveReply(ByVal socket4MTA As SocketSR) As String
+            Dim reply As String = ""
+            Dim line As String
+            Do
+                line = socket4MTA.ReceiveDATA()
+                If line Is Nothing Then
+                    Throw New System.IO.IOException("The SMTP server closed the connection.")
+                End If
+                reply &= line
+            Loop While line.Length > 3 AndAlso line.Chars(3) = "-"c
+            Return reply
+        End Function
+
+    End Class
+
 
 End Namespace
