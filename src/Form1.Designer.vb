@@ -2,8 +2,6 @@
 Partial Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private components As System.ComponentModel.IContainer
-
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.SuspendLayout()
