@@ -18,14 +18,11 @@ Namespace rentanor
         ''' </summary>
         Public Function dcsnStTable(ByVal reply As Object) As Integer
             Dim line As String = CStr(reply)
-            If line Is Nothing OrElse line.Length < 3 Then
-                myPhase = ph_Init
-                Return -1
-            End If
-            If line.Length > 3 AndAlso line.Chars(3) = "-"c Then
+            If Mid(line, 4, 1) = "-" Then
                 Return myPhase
             End If
-            Dim code As String = line.Substring(0, 3)
+            ' Nothing gives an empty code, which the Else below refuses.
+            Dim code As String = Left(line, 3)
             If myPhase = ph_Init AndAlso code = "250" Then
                 myPhase = ph_Rest
             ElseIf myPhase = ph_Rest AndAlso code = "250" Then

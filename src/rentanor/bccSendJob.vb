@@ -357,7 +357,7 @@ Namespace rentanor
                     Throw New System.IO.IOException("The SMTP server closed the connection.")
                 End If
                 reply &= line
-            Loop While line.Length > 3 AndAlso line.Chars(3) = "-"c
+            Loop While Mid(line, 4, 1) = "-"
             Return reply
         End Function
 
