@@ -3,13 +3,13 @@ Imports System.Net.Sockets
 
 Public Class RelayTests
     Private Const Message As String = "From: alice@example.com" & vbCrLf & "To: bob@example.com" & vbCrLf &
-        "Subject: Hello" & vbCrLf & vbCrLf & "Caf" & ChrW(&HE9) & " body" & vbCrLf & "." & vbCrLf
+        "Subject: Hello" & vbCrLf & vbCrLf & "Caf" & ChrW(&HE9) & " body" & vbCrLf & "> Subject: Hello" & vbCrLf & "." & vbCrLf
 
     ''' <summary>
-    ''' Settings as BCCsender.ini holds them, then the send job as Form1 starts it, and one mail
-    ''' from a client; gives the client's reply to the message.
+    ''' Settings as BCCsender.ini holds them, then the send job as Form1 starts it, and mails
+    ''' from one client session; gives the client's reply to the last message.
     ''' </summary>
-    Private Function SendThroughBccSender(ByVal server As TestSmtpServer, ByVal label As String) As String
+    Private Function SendThroughBccSender(ByVal server As TestSmtpServer, ByVal label As String, Optional ByVal mails As Integer = 1) As String
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start()
         Dim localPort As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
@@ -29,14 +29,17 @@ Public Class RelayTests
             mua.SendData("EHLO client" & vbCrLf)
             Assert.StartsWith("250-", mua.ReceiveDATA())
             Assert.StartsWith("250 ", mua.ReceiveDATA())
-            mua.SendData("MAIL FROM:<alice@example.com> SIZE=100" & vbCrLf)
-            Assert.StartsWith("250", mua.ReceiveDATA())
-            mua.SendData("RCPT TO:<bob@example.com>" & vbCrLf)
-            Assert.StartsWith("250", mua.ReceiveDATA())
-            mua.SendData("DATA" & vbCrLf)
-            Assert.StartsWith("354", mua.ReceiveDATA())
-            mua.SendData(Message)
-            Dim reply As String = mua.ReceiveDATA()
+            Dim reply As String = ""
+            For n As Integer = 1 To mails
+                mua.SendData("MAIL FROM:<alice@example.com> SIZE=100" & vbCrLf)
+                Assert.StartsWith("250", mua.ReceiveDATA())
+                mua.SendData("RCPT TO:<bob@example.com>" & vbCrLf)
+                Assert.StartsWith("250", mua.ReceiveDATA())
+                mua.SendData("DATA" & vbCrLf)
+                Assert.StartsWith("354", mua.ReceiveDATA())
+                mua.SendData(Message)
+                reply = mua.ReceiveDATA()
+            Next
             mua.SendData("QUIT" & vbCrLf)
             Assert.StartsWith("221", mua.ReceiveDATA())
             ' The job writes its log before it closes the session.
@@ -52,7 +55,7 @@ Public Class RelayTests
         Assert.Equal(2, server.Mails.Count)
         Assert.Equal({"<alice@example.com>", "<bob@example.com>", Message}, server.Mails(0))
         Assert.Equal({"<alice@example.com>", "<archive@example.com>",
-                      Message.Replace("Subject: Hello", "Subject: =?ISO-2022-JP?B?GyRCJUYlOSVIGyhC?= Hello")}, server.Mails(1))
+                      Replace(Message, "Subject: Hello", "Subject: =?ISO-2022-JP?B?GyRCJUYlOSVIGyhC?= Hello", 1, 1)}, server.Mails(1))
         Dim log As String = IO.File.ReadAllText("BCCsender.log")
         Assert.Contains("mail from alice@example.com: 250", log)
         Assert.Contains("archive copy sent to archive@example.com", log)
@@ -62,8 +65,9 @@ Public Class RelayTests
     Public Sub RefusedArchiveCopyStillGivesClientItsReplyAndIsLogged()
         Dim server As New TestSmtpServer
         server.RefusedRcpt = "<archive@example.com>"
-        Assert.StartsWith("250", SendThroughBccSender(server, "[BCC]"))
-        Assert.Equal(1, server.Mails.Count)
+        ' The client's second mail in the session is not refused as a nested MAIL.
+        Assert.StartsWith("250", SendThroughBccSender(server, "[BCC]", 2))
+        Assert.Equal(2, server.Mails.Count)
         Assert.Contains("archive copy failed", IO.File.ReadAllText("BCCsender.log"))
     End Sub
 
@@ -77,7 +81,7 @@ End Class
 
 ''' <summary>
 ''' A small SMTP server on 127.0.0.1 for the relay tests: it keeps each mail it accepts as
-''' sender, recipients and data, and refuses RefusedRcpt.
+''' sender, recipients and data, and refuses RefusedRcpt and a MAIL inside a transaction.
 ''' </summary>
 Public Class TestSmtpServer
     Public Mails As New List(Of String())
@@ -104,6 +108,8 @@ Public Class TestSmtpServer
                 Dim reply As String = "250 ok"
                 If verb.StartsWith("EHLO") Then
                     reply = "250-test" & vbCrLf & "250 8BITMIME"
+                ElseIf verb.StartsWith("MAIL FROM:") AndAlso sender <> "" Then
+                    reply = "503 nested MAIL"
                 ElseIf verb.StartsWith("MAIL FROM:") Then
                     sender = cmd.Substring(10).Split(" "c)(0).Trim()
                     rcpts.Clear()
@@ -119,6 +125,9 @@ Public Class TestSmtpServer
                         data &= line
                     Loop Until line = "." & vbCrLf
                     Mails.Add({sender, String.Join(",", rcpts), data})
+                    sender = ""
+                ElseIf verb.StartsWith("RSET") Then
+                    sender = ""
                 ElseIf verb.StartsWith("QUIT") Then
                     mta.SendData("221 bye" & vbCrLf)
                     Exit Do

@@ -206,9 +206,9 @@ Namespace rentanor
                             ' subject text, separated by a space.
                             Dim rplmsg As String = Replace(elm, "Subject: ", "Subject: " & "=?ISO-2022-JP?B?" & b64SubjHead & "?= ")
 
-                            ' Replace swaps every identical copy of that line anywhere in the
-                            ' message, not only the header line.
-                            modData = Replace(bccData, elm, rplmsg)
+                            ' Only the first copy of that line, the header line, is swapped; the
+                            ' same text in the body stays.
+                            modData = Replace(bccData, elm, rplmsg, 1, 1)
                         End If
                     End If
                 Catch ex As Exception
@@ -333,6 +333,10 @@ Namespace rentanor
                     If reply.StartsWith("250") Then
                         If dataComm.bccSend(env) < 0 Then
                             myErrorMsg.errLog("BccSendJob:archive copy failed" & vbCrLf, ErrorMsg.er_INFO)
+                            ' Ends the copy's open transaction, so the client's next MAIL is not
+                            ' refused.
+                            socket4MTA.SendData("RSET" & vbCrLf)
+                            receiveReply(socket4MTA)
                         Else
                             myErrorMsg.errLog("BccSendJob:archive copy sent to " & myBccConnectInfo.BccMail & vbCrLf, ErrorMsg.er_INFO)
                         End If
