@@ -51,9 +51,9 @@ Public Class RentanorTests
     Public Sub StatusMachineKeepsPhaseOnContinuationAndStartsAgainAfterARefusal()
         Dim sm As New rentanor.StatusMachine4Send
         Assert.Equal(rentanor.StatusMachine4Send.ph_Init, sm.dcsnStTable("250-reset" & vbCrLf))
-        Assert.Equal(rentanor.StatusMachine4Send.ph_Rest, sm.dcsnStTable("250 reset" & vbCrLf))
+        Assert.Equal(rentanor.StatusMachine4Send.ph_Reset, sm.dcsnStTable("250 reset" & vbCrLf))
         Assert.Equal(-1, sm.dcsnStTable("550 no" & vbCrLf))
-        Assert.Equal(rentanor.StatusMachine4Send.ph_Rest, sm.dcsnStTable("250 reset" & vbCrLf))
+        Assert.Equal(rentanor.StatusMachine4Send.ph_Reset, sm.dcsnStTable("250 reset" & vbCrLf))
         Assert.Equal(-1, sm.dcsnStTable(Nothing))
     End Sub
 End Class

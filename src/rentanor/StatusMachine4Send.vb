@@ -4,7 +4,7 @@ Namespace rentanor
     ''' </summary>
     Public Class StatusMachine4Send
         Public Shared ph_Init As Integer = 0
-        Public Shared ph_Rest As Integer = 1
+        Public Shared ph_Reset As Integer = 1
         Public Shared ph_Mail As Integer = 2
         Public Shared ph_Rcpt As Integer = 3
         Public Shared ph_Data As Integer = 4
@@ -24,8 +24,8 @@ Namespace rentanor
             ' Nothing gives an empty code, which the Else below refuses.
             Dim code As String = Left(line, 3)
             If myPhase = ph_Init AndAlso code = "250" Then
-                myPhase = ph_Rest
-            ElseIf myPhase = ph_Rest AndAlso code = "250" Then
+                myPhase = ph_Reset
+            ElseIf myPhase = ph_Reset AndAlso code = "250" Then
                 myPhase = ph_Mail
             ElseIf myPhase = ph_Mail AndAlso (code = "250" OrElse code = "251") Then
                 myPhase = ph_Rcpt

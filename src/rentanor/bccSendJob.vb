@@ -123,14 +123,14 @@ Namespace rentanor
 
         Private Function prcReset() As Integer
             mySocket4MTA.SendData("RSET" & vbCrLf)
-            ' Replies that the state table maps to ph_Init keep the loop reading. ph_Rest ends it,
+            ' Replies that the state table maps to ph_Init keep the loop reading. ph_Reset ends it,
             ' and any other phase fails the step. Each later step follows this pattern with its
             ' own pair of phases.
             Do
                 Dim receivedMsg As Object = mySocket4MTA.ReceiveDATA()
                 errorLog(receivedMsg, ErrorMsg.er_DEBUG)
                 Dim nxtStatus As Integer = myStatusMachine4Send.dcsnStTable(receivedMsg)
-                If nxtStatus = StatusMachine4Send.ph_Rest Then
+                If nxtStatus = StatusMachine4Send.ph_Reset Then
                     Exit Do
                 ElseIf nxtStatus <> StatusMachine4Send.ph_Init Then
                     Return -1
@@ -146,7 +146,7 @@ Namespace rentanor
                 Dim nxtStatus As Integer = myStatusMachine4Send.dcsnStTable(receivedMsg)
                 If nxtStatus = StatusMachine4Send.ph_Mail Then
                     Exit Do
-                ElseIf nxtStatus <> StatusMachine4Send.ph_Rest Then
+                ElseIf nxtStatus <> StatusMachine4Send.ph_Reset Then
                     Return -1
                 End If
             Loop
