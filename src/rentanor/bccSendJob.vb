@@ -189,26 +189,26 @@ Namespace rentanor
                 Dim sendEncode As System.Text.Encoding = System.Text.Encoding.GetEncoding("ISO-2022-JP")
                 Dim b64SubjHead As String = System.Convert.ToBase64String(sendEncode.GetBytes(myLabel))
 
-                Dim elm As String = ""
+                Dim subjLine As String = ""
                 ' Any exception leaves modData as the unlabelled message, so the copy is still
                 ' sent.
                 Try
                     ' Only the first case-sensitive "Subject: " is located.
                     Dim subjIdx As Integer = bccData.IndexOf("Subject: ")
                     If subjIdx >= 0 Then
-                        Dim cnsquence As Integer = bccData.IndexOf(vbCrLf, subjIdx)
-                        If (cnsquence >= 0) Then
+                        Dim crlfIdx As Integer = bccData.IndexOf(vbCrLf, subjIdx)
+                        If (crlfIdx >= 0) Then
                             ' Mid is 1-based, hence subjIdx + 1, and the length stops before the
                             ' CRLF. For "Subject: Hi" at index 40 with CRLF at 51, this takes the
                             ' 11 characters "Subject: Hi".
-                            elm = Mid(bccData, subjIdx + 1, cnsquence - subjIdx)
+                            subjLine = Mid(bccData, subjIdx + 1, crlfIdx - subjIdx)
                             ' Puts the label as a Base64 encoded word in front of the original
                             ' subject text, separated by a space.
-                            Dim rplmsg As String = Replace(elm, "Subject: ", "Subject: " & "=?ISO-2022-JP?B?" & b64SubjHead & "?= ")
+                            Dim rplmsg As String = Replace(subjLine, "Subject: ", "Subject: " & "=?ISO-2022-JP?B?" & b64SubjHead & "?= ")
 
                             ' Only the first copy of that line, the header line, is swapped; the
                             ' same text in the body stays.
-                            modData = Replace(bccData, elm, rplmsg, 1, 1)
+                            modData = Replace(bccData, subjLine, rplmsg, 1, 1)
                         End If
                     End If
                 Catch ex As Exception
