@@ -16,13 +16,12 @@ Namespace rentanor
         ''' phase. Any reply that the phase does not expect, or Nothing, returns -1, which no step
         ''' accepts, and starts again at ph_Init.
         ''' </summary>
-        Public Function dcsnStTable(ByVal reply As Object) As Integer
-            Dim line As String = CStr(reply)
-            If Mid(line, 4, 1) = "-" Then
+        Public Function dcsnStTable(ByVal reply As String) As Integer
+            If Mid(reply, 4, 1) = "-" Then
                 Return myPhase
             End If
             ' Nothing gives an empty code, which the Else below refuses.
-            Dim code As String = Left(line, 3)
+            Dim code As String = Left(reply, 3)
             If myPhase = ph_Init AndAlso code = "250" Then
                 myPhase = ph_Reset
             ElseIf myPhase = ph_Reset AndAlso code = "250" Then

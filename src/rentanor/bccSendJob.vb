@@ -127,7 +127,7 @@ Namespace rentanor
             ' and any other phase fails the step. Each later step follows this pattern with its
             ' own pair of phases.
             Do
-                Dim receivedMsg As Object = mySocket4MTA.ReceiveDATA()
+                Dim receivedMsg As String = mySocket4MTA.ReceiveDATA()
                 errorLog(receivedMsg, ErrorMsg.er_DEBUG)
                 Dim nxtStatus As Integer = myStatusMachine4Send.dcsnStTable(receivedMsg)
                 If nxtStatus = StatusMachine4Send.ph_Reset Then
@@ -141,7 +141,7 @@ Namespace rentanor
         Private Function prcMail(ByVal env As Envelope) As Integer
             mySocket4MTA.SendData("MAIL From:<" & env.Sender & ">" & vbCrLf)
             Do
-                Dim receivedMsg As Object = mySocket4MTA.ReceiveDATA()
+                Dim receivedMsg As String = mySocket4MTA.ReceiveDATA()
                 errorLog(receivedMsg, ErrorMsg.er_DEBUG)
                 Dim nxtStatus As Integer = myStatusMachine4Send.dcsnStTable(receivedMsg)
                 If nxtStatus = StatusMachine4Send.ph_Mail Then
@@ -155,7 +155,7 @@ Namespace rentanor
         Private Function prcRcpt(ByVal myBccRcpt As String) As Integer
             mySocket4MTA.SendData("RCPT To:<" & myBccRcpt & ">" & vbCrLf)
             Do
-                Dim receivedMsg As Object = mySocket4MTA.ReceiveDATA()
+                Dim receivedMsg As String = mySocket4MTA.ReceiveDATA()
                 errorLog(receivedMsg, ErrorMsg.er_DEBUG)
                 Dim nxtStatus As Integer = myStatusMachine4Send.dcsnStTable(receivedMsg)
                 If nxtStatus = StatusMachine4Send.ph_Rcpt Then
@@ -169,7 +169,7 @@ Namespace rentanor
         Private Function prcData() As Integer
             mySocket4MTA.SendData("DATA" & vbCrLf)
             Do
-                Dim receivedMsg As Object = mySocket4MTA.ReceiveDATA()
+                Dim receivedMsg As String = mySocket4MTA.ReceiveDATA()
                 errorLog(receivedMsg, ErrorMsg.er_DEBUG)
                 Dim nxtStatus As Integer = myStatusMachine4Send.dcsnStTable(receivedMsg)
                 If nxtStatus = StatusMachine4Send.ph_Data Then
@@ -224,7 +224,7 @@ Namespace rentanor
             mySocket4MTA.SendData(modBCCSubject(env.Message.GetOriginalSrc))
 
             Do
-                Dim receivedMsg As Object = mySocket4MTA.ReceiveDATA()
+                Dim receivedMsg As String = mySocket4MTA.ReceiveDATA()
                 errorLog(receivedMsg, ErrorMsg.er_DEBUG)
                 Dim nxtStatus As Integer = myStatusMachine4Send.dcsnStTable(receivedMsg)
                 ' A return to ph_Init means the message was accepted and the state table is back
