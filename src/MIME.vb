@@ -15,7 +15,7 @@ Public Class MIME
     ' String  : デコード後の文字列
     '< Quoted-Printable文字列のデコード
     '===
-    Public Function QueueDecode(ByVal src As String) As Byte()
+    Public Function QDecode(ByVal src As String) As Byte()
         ' Output is sized from the input length because each character or "=XX" triplet yields at
         ' most one byte. Unused trailing slots stay zero and are returned with the rest.
         Dim dst As Byte() = New Byte(src.Length) {}
@@ -48,7 +48,7 @@ Public Class MIME
     Public Function QuotedDecode(ByVal enctype As String, ByVal src As String) As String
         ' enctype must be a name Encoding.GetEncoding recognises; an unknown name throws
         ' ArgumentException.
-        Return Encoding.GetEncoding(enctype).GetString(QueueDecode(src))
+        Return Encoding.GetEncoding(enctype).GetString(QDecode(src))
     End Function
 
     '===

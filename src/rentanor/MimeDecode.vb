@@ -17,7 +17,7 @@ Public Class MimeDecode
     ' String  : デコード後の文字列
     '< Quoted-Printable文字列のデコード
     '===
-    Public Shared Function QueueDecode(ByVal src As String) As Byte()
+    Public Shared Function QDecode(ByVal src As String) As Byte()
         ' Each character or "=XX" triplet yields one byte, so the output never exceeds the input
         ' length. Surplus slots are cut off before the return, e.g. "=41=42" (6 chars) gives 41 42.
         Dim dst As Byte() = New Byte(src.Length - 1) {}
@@ -48,7 +48,7 @@ Public Class MimeDecode
     End Function
 
     Private Shared Function QuotedDecode(ByVal enctype As String, ByVal src As String) As String
-        Return Encoding.GetEncoding(enctype).GetString(QueueDecode(src))
+        Return Encoding.GetEncoding(enctype).GetString(QDecode(src))
     End Function
 
     '===
